@@ -99,6 +99,11 @@ Partial Public Class PasswordViewer
         ' hide password column
         DataGridView1.Columns(1).Visible = False
 
+        ' Mono's grid loses what is typed into its own new row, and may end the program,
+        ' so an empty entry at the end takes its place
+        DataGridView1.AllowUserToAddRows = False
+        m_Passwords.Rows.Add()
+
         ' autowrap long descriptions
         DataGridView1.Columns(2).DefaultCellStyle.WrapMode = DataGridViewTriState.True
 
@@ -152,6 +157,11 @@ Partial Public Class PasswordViewer
 
     Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
         MyBase.OnClosing(e)
+
+        ' empty entries are not saved
+        For Each lRow As DataRow In m_Passwords.Select("ISNULL(UserName, '') = '' AND ISNULL(Password, '') = '' AND ISNULL(Description, '') = ''")
+            lRow.Delete()
+        Next
 
         ' GetChanges returns Nothing when no row was added, changed or deleted since loading. An
         ' untouched file is never rewritten, and a missing file is created only once something
@@ -352,6 +362,13 @@ Partial Public Class PasswordViewer
         ' for the description.
         DataGridView1.Columns(2).Width = DataGridView1.Right - DataGridView1.Columns(0).Width - 48
         DataGridView1.AutoResizeRows()
+    End Sub
+
+    Private Sub DataGridView1_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView1.CellValueChanged
+        ' the last row got a value, so an empty entry follows it
+        If e.RowIndex = DataGridView1.RowCount - 1 Then
+            m_Passwords.Rows.Add()
+        End If
     End Sub
 
     Private Sub PasswordViewer_ResizeEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ResizeEnd
