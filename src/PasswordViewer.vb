@@ -158,6 +158,9 @@ Partial Public Class PasswordViewer
     Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
         MyBase.OnClosing(e)
 
+        ' an edit still pending in the grid's current row belongs to the table before saving
+        BindingContext(m_Passwords).EndCurrentEdit()
+
         ' empty entries are not saved
         For Each lRow As DataRow In m_Passwords.Select("ISNULL(UserName, '') = '' AND ISNULL(Password, '') = '' AND ISNULL(Description, '') = ''")
             lRow.Delete()
