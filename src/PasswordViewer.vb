@@ -98,6 +98,8 @@ Partial Public Class PasswordViewer
 
         ' hide password column
         DataGridView1.Columns(1).Visible = False
+        ' Mono counts a hidden column's width when Tab scrolls to a cell, so it takes the least room
+        DataGridView1.Columns(1).Width = DataGridView1.Columns(1).MinimumWidth
 
         ' Mono's grid loses what is typed into its own new row, and may end the program,
         ' so an empty entry at the end takes its place

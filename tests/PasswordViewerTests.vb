@@ -182,9 +182,13 @@ Public Class PasswordViewerTests
 
     <Fact>
     Public Sub GridHidesThePasswordAndGivesTheDescriptionTheRest()
+        Save("alice", "secret1", "Mail")
         Dim lForm As PasswordViewer = Start()
         Assert.False(Grid(lForm).Columns(1).Visible)
         Assert.Equal(Grid(lForm).Right - Grid(lForm).Columns(0).Width - 48, Grid(lForm).Columns(2).Width)
+        PressKey(Grid(lForm), Keys.Tab)
+        Assert.Equal(2, Grid(lForm).CurrentCell.ColumnIndex)
+        Assert.Equal(0, Grid(lForm).HorizontalScrollingOffset)
         lForm.Close()
     End Sub
 
