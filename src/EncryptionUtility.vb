@@ -56,8 +56,6 @@ Public Class EncryptionUtility
 
         Private Function EncryptDecrypt(ByVal piStream As Stream, ByVal piDecrypt As Boolean) As System.IO.MemoryStream
 
-            Dim loTripleDES As New EncryptionUtility.TripleDES
-
             Dim loCryptoServiceProvider As New TripleDESCryptoServiceProvider
             Dim loCryptoTransformer As ICryptoTransform
 

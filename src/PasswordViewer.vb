@@ -70,8 +70,6 @@ Partial Public Class PasswordViewer
         ' add it to the form
         Controls.Add(m_PasswordTextBox)
 
-        Dim lasm As Reflection.Assembly = Nothing
-
         ' filers must be available BEFORE opening the file
         ' as a filter refresh might happen at some stage
         m_Passwords = New Passwords
@@ -178,8 +176,6 @@ Partial Public Class PasswordViewer
             Return
         End If
 
-        Dim lFileName As String = m_FileName
-
         Using lMs As New MemoryStream()
             ' The file holds rows only. The columns come from the Passwords constructor when
             ' loading.
@@ -195,7 +191,7 @@ Partial Public Class PasswordViewer
                     lMoreEncryptedStream.Position = 0
                     ' Create truncates the existing file. The data goes back to the file that was
                     ' opened, including one named on the command line.
-                    Using lFs As New FileStream(lFileName, IO.FileMode.Create)
+                    Using lFs As New FileStream(m_FileName, IO.FileMode.Create)
                         lMoreEncryptedStream.WriteTo(lFs)
                         lFs.Close()
                     End Using
