@@ -126,28 +126,28 @@ Partial Public Class PasswordViewer
 
             ' This is the reverse of the save order in OnClosing: decrypt first, then decompress.
             Using lFileStream As FileStream = New FileStream(piFileName, IO.FileMode.Open)
-                Using lEncryptedStream As MemoryStream = _
+                Using lDecryptedStream As MemoryStream = _
                             EncryptionUtility.DecryptStream(lFileStream)
 
                     ' Rewind so reading starts at the first byte, whatever position the utility
                     ' left.
-                    lEncryptedStream.Position = 0
-                    Using lCompressedStream As MemoryStream = _
-                                CompressionUtility.Decompress(lEncryptedStream)
+                    lDecryptedStream.Position = 0
+                    Using lDecompressedStream As MemoryStream = _
+                                CompressionUtility.Decompress(lDecryptedStream)
 
-                        lCompressedStream.Position = 0
+                        lDecompressedStream.Position = 0
                         ' ReadXml marks every loaded row as Added. The AcceptChanges below resets
                         ' that, so GetChanges in OnClosing reports only edits made in this
                         ' session.
-                        m_Passwords.ReadXml(lCompressedStream)
+                        m_Passwords.ReadXml(lDecompressedStream)
                         ' read complete; we may altered the datastructure
                         ' thus we nee to reaccept all original data
                         m_Passwords.AcceptChanges()
 
-                        lCompressedStream.Close()
+                        lDecompressedStream.Close()
 
                     End Using
-                    lEncryptedStream.Close()
+                    lDecryptedStream.Close()
                 End Using
                 lFileStream.Close()
             End Using
@@ -183,21 +183,21 @@ Partial Public Class PasswordViewer
             lMs.Position = 0
             ' Saving compresses first and then encrypts. OpenFile must undo these in reverse
             ' order.
-            Using lSmallerStream As MemoryStream = _
+            Using lCompressedStream As MemoryStream = _
                 CompressionUtility.Compress(lMs)
-                lSmallerStream.Position = 0
-                Using lMoreEncryptedStream As MemoryStream = _
-                        EncryptionUtility.EncryptStream(lSmallerStream)
-                    lMoreEncryptedStream.Position = 0
+                lCompressedStream.Position = 0
+                Using lEncryptedStream As MemoryStream = _
+                        EncryptionUtility.EncryptStream(lCompressedStream)
+                    lEncryptedStream.Position = 0
                     ' Create truncates the existing file. The data goes back to the file that was
                     ' opened, including one named on the command line.
                     Using lFs As New FileStream(m_FileName, IO.FileMode.Create)
-                        lMoreEncryptedStream.WriteTo(lFs)
+                        lEncryptedStream.WriteTo(lFs)
                         lFs.Close()
                     End Using
-                    lMoreEncryptedStream.Close()
+                    lEncryptedStream.Close()
                 End Using
-                lSmallerStream.Close()
+                lCompressedStream.Close()
             End Using
             lMs.Close()
         End Using
