@@ -13,7 +13,7 @@ Friend Class CompressionUtility
             Do
 
                 Dim liBufferCount As Integer
-                liBufferCount = loCompressionStream.Read(loBuffer, 0, 1024)
+                liBufferCount = loCompressionStream.Read(loBuffer, 0, loBuffer.Length)
 
                 If 0 = liBufferCount Then
                     Exit Do
@@ -35,7 +35,7 @@ Friend Class CompressionUtility
             Do
 
                 Dim liBufferCount As Integer
-                liBufferCount = piStream.Read(loBuffer, 0, 1024)
+                liBufferCount = piStream.Read(loBuffer, 0, loBuffer.Length)
 
                 If 0 = liBufferCount Then
                     Exit Do

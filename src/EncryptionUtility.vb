@@ -75,7 +75,7 @@ Public Class EncryptionUtility
 
 
                         Dim liBufferCount As Integer
-                        liBufferCount = piStream.Read(loBuffer, 0, 1024)
+                        liBufferCount = piStream.Read(loBuffer, 0, loBuffer.Length)
 
                         If 0 = liBufferCount Then
                             Exit Do
