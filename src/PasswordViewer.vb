@@ -323,7 +323,7 @@ Partial Public Class PasswordViewer
         CopyPasswordToClipboard()
     End Sub
 
-    Private Sub ChangePasswordToolStripMenuItem_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ChangePasswordToolStripMenuItem.Click
+    Private Sub ChangePasswordToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ChangePasswordToolStripMenuItem.Click
         ChangeCurrentPassword()
     End Sub
 
